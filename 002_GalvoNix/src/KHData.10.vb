@@ -837,7 +837,7 @@ Partial Public Class KHData
 
         Select Case Where
             
-            Case INIFileLocations.EvlavelShareINIFiles
+            Case INIFileLocations.ExePath
 
                 If String.IsNullOrEmpty(msEvlavelSAMIni) Then Return ""
 
@@ -862,7 +862,7 @@ Partial Public Class KHData
 
                 
 
-            Case INIFileLocations.EvlavelWorkStationFolder
+            Case INIFileLocations.ConsolePath
 
                 If String.IsNullOrEmpty(msEvlavelConsole) Then Return ""
 

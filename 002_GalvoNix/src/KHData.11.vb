@@ -14,6 +14,7 @@ Partial Public Class KHData : Implements IDisposable
         ConnectionFailure
         DataError
         CommandFailure
+        UnableToLocateConsole
     End Enum
 
     ''' <summary>
