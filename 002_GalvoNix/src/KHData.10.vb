@@ -402,8 +402,9 @@ Partial Public Class KHData
                 Try
 
 
-                    con.Open()
-                    cmd.ExecuteReader()
+                    If Not parameters Is Nothing Then cmd.Parameters.AddRange(parameters)
+                    cmd.Transaction = trans
+                    cmd.ExecuteReader().Close()
                     IsLogoChanged = cmd.Parameters("@IsLogoChanged").Value.ToString
 
                     Return IsLogoChanged
@@ -490,8 +491,9 @@ Partial Public Class KHData
             Using trans As OleDbTransaction = con.BeginTransaction(moIsolationLevel)
                 Try
 
-                    con.Open()
-                    cmd.ExecuteReader()
+                    If Not parameters Is Nothing Then cmd.Parameters.AddRange(parameters)
+                    cmd.Transaction = trans
+                    cmd.ExecuteReader().Close()
                     IsLogoChanged = cmd.Parameters("@IsLogoChanged").Value.ToString
 
                     Return IsLogoChanged

@@ -33,4 +33,20 @@ Public Module TestHome
         Return sShare
     End Function
 
+    ''' <summary>
+    ''' Settings for a new, empty database in the server folder, with the stored procedures given
+    ''' as name and SQL pairs. Returns a KHData on them.
+    ''' </summary>
+    Public Function UseDatabase(ParamArray vProcedures() As String) As KHData
+        UseSettings(DatabaseSettings)
+        Directory.CreateDirectory(ServerFolder)
+        For Each sFile As String In Directory.GetFiles(ServerFolder)
+            File.Delete(sFile)
+        Next
+        For nIndex As Integer = 0 To vProcedures.Length - 1 Step 2
+            File.WriteAllText(Path.Combine(ServerFolder, vProcedures(nIndex) & ".sql"), vProcedures(nIndex + 1))
+        Next
+        Return New KHData
+    End Function
+
 End Module
