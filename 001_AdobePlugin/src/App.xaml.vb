@@ -14,6 +14,14 @@ Class Application
 
     Private Text1 As String
 
+    ' The WPF markup compiler writes no Sub Main for a Visual Basic Application.
+    <STAThread>
+    Public Shared Sub Main()
+        Dim oApplication As New Application
+        oApplication.InitializeComponent()
+        oApplication.Run()
+    End Sub
+
     Friend ReadOnly Property Info As Microsoft.VisualBasic.ApplicationServices.AssemblyInfo
         <DebuggerHidden()>
         Get
@@ -21,7 +29,7 @@ Class Application
         End Get
     End Property
 
-    Private Sub App_Startup(ByVal sender As Object, ByVal e As StartupEventArgs)
+    Private Sub App_Startup(ByVal sender As Object, ByVal e As StartupEventArgs) Handles Me.Startup
 
         If e.Args.Length <> 0 Then
 
