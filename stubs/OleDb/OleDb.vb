@@ -25,13 +25,6 @@ Namespace Global.System.Data.OleDb
             SqliteFunction.RegisterFunction(GetType(ContextInfoFunction))
         End Sub
 
-        Public Sub New()
-        End Sub
-
-        Public Sub New(ByVal sConnectionString As String)
-            ConnectionString = sConnectionString
-        End Sub
-
         Public ReadOnly Property State As ConnectionState
             Get
                 If Sqlite Is Nothing Then Return ConnectionState.Closed
@@ -61,14 +54,10 @@ Namespace Global.System.Data.OleDb
             Sqlite = oSqlite
         End Sub
 
-        Public Function BeginTransaction() As OleDbTransaction
+        Public Function BeginTransaction(ByVal isolationLevel As IsolationLevel) As OleDbTransaction
             ' SQLite has one isolation level, so every level asked for gets it.
             PendingTransaction = New OleDbTransaction(Me, Sqlite.BeginTransaction())
             Return PendingTransaction
-        End Function
-
-        Public Function BeginTransaction(ByVal isolationLevel As IsolationLevel) As OleDbTransaction
-            Return BeginTransaction()
         End Function
 
         Public Sub Close()
@@ -135,9 +124,6 @@ Namespace Global.System.Data.OleDb
         Public Property Value As Object
         Public Property Direction As ParameterDirection = ParameterDirection.Input
 
-        Public Sub New()
-        End Sub
-
         Public Sub New(ByVal sName As String, ByVal oValue As Object)
             ParameterName = sName
             Value = oValue
@@ -169,9 +155,6 @@ Namespace Global.System.Data.OleDb
         Public Property CommandTimeout As Integer
         Public Property Transaction As OleDbTransaction
         Public ReadOnly Property Parameters As New OleDbParameterCollection
-
-        Public Sub New()
-        End Sub
 
         Public Sub New(ByVal sCommandText As String, ByVal oConnection As OleDbConnection)
             CommandText = sCommandText
