@@ -14,14 +14,6 @@ Class Application
 
     Private Text1 As String
 
-    ' The WPF markup compiler writes no Sub Main for a Visual Basic Application.
-    <STAThread>
-    Public Shared Sub Main()
-        Dim oApplication As New Application
-        oApplication.InitializeComponent()
-        oApplication.Run()
-    End Sub
-
     Friend ReadOnly Property Info As Microsoft.VisualBasic.ApplicationServices.AssemblyInfo
         <DebuggerHidden()>
         Get
@@ -29,7 +21,7 @@ Class Application
         End Get
     End Property
 
-    Private Sub App_Startup(ByVal sender As Object, ByVal e As StartupEventArgs) Handles Me.Startup
+    Private Sub App_Startup(ByVal sender As Object, ByVal e As StartupEventArgs)
 
         If e.Args.Length <> 0 Then
 
@@ -55,7 +47,7 @@ Class Application
                     Text1 = Text1.Replace(".PDF", "")
                     SaveDocumentToCase(sPart1, sFileName)
 
-                ElseIf e.Args(0).Contains("keyhouse:OpenForm?id=%|Next") Then
+                ElseIf e.Args(0).Contains("keyhouse:OpenForm?id=%25|Next") Then
                     Shutdown()
 
                 Else
