@@ -454,6 +454,7 @@ Partial Public Class DocFolderControl
         tvDeleteOption.Visibility = Windows.Visibility.Collapsed
         tvUndoDeleteOption.Visibility = Windows.Visibility.Visible
         tvRenameOption.Visibility = Windows.Visibility.Collapsed
+        tvFolderColourOption.Visibility = Windows.Visibility.Collapsed
         tvAddOption.Visibility = Windows.Visibility.Collapsed
       Else
         tvUndoDeleteOption.Visibility = Windows.Visibility.Collapsed
@@ -464,6 +465,7 @@ Partial Public Class DocFolderControl
           tvDeleteOption.Visibility = Windows.Visibility.Visible
         End If
         tvRenameOption.Visibility = Windows.Visibility.Visible
+        tvFolderColourOption.Visibility = Windows.Visibility.Visible
         tvAddOption.Visibility = Windows.Visibility.Visible
       End If
       tvResetOption.Visibility = Visibility.Collapsed
@@ -492,6 +494,7 @@ Partial Public Class DocFolderControl
         Else
           tvPasteOption.Visibility = Visibility.Collapsed
         End If
+        tvCollaborationOption.Visibility = ShowSharingOption
         If ShowSharingOption <> Visibility.Visible Then
           tvFolderShare.Visibility = Visibility.Collapsed
           tvFolderVisit.Visibility = Visibility.Collapsed
@@ -1579,6 +1582,13 @@ Partial Public Class DocFolderControl
 
     StopMenuTimers()
     tvFolderColourList.Visibility = Windows.Visibility.Collapsed
+
+  End Sub
+
+  Private Sub dtHideCollab_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles dtHideCollab.Tick
+
+    StopMenuTimers()
+    tvCollaborationList.Visibility = Windows.Visibility.Collapsed
 
   End Sub
 
