@@ -676,6 +676,7 @@ Class Application
         ' Track references are allocated the same way, with the same limit of six tries. If it
         ' gives up, the diary row and delegations created above are deleted so no diary entry is
         ' left without its attachment.
+        Dim sCasePathTemplate As String = sCasePath
         Do While Not bRan
 
             icount = icount + 1
@@ -719,12 +720,10 @@ Class Application
                     sCommand = sCommand.Replace("{pTrackReference}", iTrackRef.ToString)
                 End If
 
-                sCasePath = sCasePath.Replace("{DocumentName}", MakeFilePathSafe(sPDocName.Substring(0, sPDocName.LastIndexOf("."))))
+                sCasePath = sCasePathTemplate.Replace("{DocumentName}", MakeFilePathSafe(sPDocName.Substring(0, sPDocName.LastIndexOf("."))))
                 ' The copy always ends in ".PDF". Under naming "T" with track reference 124, this
                 ' gives "...\0005\124.PDF".
                 sCasePath = sCasePath.Replace("{NewTrackRef}", iTrackRef2) & ".PDF"
-
-                bRan = True
 
                 ' A path with "/" at index 2, such as "C:/x.pdf", is used as it is. Any other path
                 ' is given a leading "//" so it is read as a network path.
@@ -735,6 +734,7 @@ Class Application
                 Dim FileToCopy As New System.IO.FileInfo(oDoc)
                 ' An existing file at the target is overwritten.
                 FileToCopy.CopyTo(sCasePath, True)
+                bRan = True
 
             Catch ex As Exception
                 MsgBox(ex.ToString & " - " & ex.Message)

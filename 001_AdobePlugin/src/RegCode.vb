@@ -24,7 +24,9 @@ Class RegCode
         End If
 
         Try
-            oOutLookKey = oOutLookKey.OpenSubKey("CurVer", RegistryKeyPermissionCheck.ReadSubTree)
+            Using oApplicationKey As RegistryKey = oOutLookKey
+                oOutLookKey = oApplicationKey.OpenSubKey("CurVer", RegistryKeyPermissionCheck.ReadSubTree)
+            End Using
         Catch ex As Exception
             Return 0
         End Try
@@ -35,6 +37,7 @@ Class RegCode
 
         ' conversion au format version
         sVer = oOutLookKey.GetValue("", "0").ToString()
+        oOutLookKey.Close()
 
         Try
             ' LastIndexOf gives -1 when there is no dot, so +1 keeps the whole string.
@@ -128,6 +131,8 @@ Class RegCode
             Return Nothing
         End If
 
+        oKHWSKey.Close()
+        oReturnKey.Close()
         ' The key is open for writing at HKCU\Software\Evlavel\<assembly name>, and the caller
         ' closes it.
         oAppKey = oRootKey
@@ -196,6 +201,8 @@ Class RegCode
             Return Nothing
         End If
 
+        oKHWSKey.Close()
+        oReturnKey.Close()
         oAppKey = oRootKey
         Return oAppKey
 
@@ -317,6 +324,8 @@ Class RegCode
             Return Nothing
         End If
 
+        oKHWSKey.Close()
+        oReturnKey.Close()
         oAppKey = oRootKey
         Return oAppKey
 
