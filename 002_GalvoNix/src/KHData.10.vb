@@ -199,6 +199,7 @@ Partial Public Class KHData
 
                     Loop
                 End If
+                cmd.Dispose()
             End If
 
             cmd = Nothing
@@ -580,9 +581,12 @@ Partial Public Class KHData
 
             parameters(4) = New OleDbParameter("@StackTrace", objEx.StackTrace)
 
-            ' ExecuteNonQuery rethrows when both of its attempts fail, which sends control to the
-            ' file fallback below.
-            ExecuteNonQuery("spInsertErrorLog", parameters)
+            ' ExecuteNonQuery rethrows when both of its attempts fail, and returns -1 with the
+            ' connection failure recorded when it gets no connection. Both go to the file fallback
+            ' below.
+            If ExecuteNonQuery("spInsertErrorLog", parameters) = -1 AndAlso KHErrorCode() = KHErrorCodes.ConnectionFailure Then
+                Throw New InvalidOperationException(KHError())
+            End If
 
             Return "OK"
         Catch

@@ -193,9 +193,11 @@ Partial Public Class KHData : Implements IDisposable
         End Try
 
         Dim sRetVal As String = String.Empty
+        Dim bFirst As Boolean = True
         Try
             For Each param As OleDb.OleDbParameter In parameters
-                If Not String.IsNullOrEmpty(sRetVal) Then sRetVal &= ", "
+                If Not bFirst Then sRetVal &= ", "
+                bFirst = False
                 Try
                     If param Is Nothing Then
                         sRetVal &= "null"

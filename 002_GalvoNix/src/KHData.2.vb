@@ -268,6 +268,8 @@ Partial Public Class KHData
 
             If blSavedValues Then
                 ClearKHError()
+            Else
+                SetKHError(KHErrorCodes.UnableToBuildConnectionString, "Unable to build connection string")
             End If
         End If  'End sam.ini exists
 
@@ -469,6 +471,7 @@ Partial Public Class KHData
                     If oConn.State = ConnectionState.Open Then
                         oConn.Close()
                     End If
+                    oConn.Dispose()
                 End If
             Catch ex As Exception
             End Try

@@ -237,6 +237,8 @@ Partial Public Class KHData
                         command.Parameters.RemoveAt(0)
                     End While
                 End If
+                command.Dispose()
+                adapter.Dispose()
             End If
             command = Nothing
             Try

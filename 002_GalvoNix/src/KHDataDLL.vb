@@ -168,7 +168,7 @@ Partial Public Class KHData
                 da.MissingMappingAction = MissingMappingAction.Passthrough
                 da.Fill(oDS)
             Catch exTwo As Exception
-                msError = msError & vbNewLine & exOne.ToString & " - " & exOne.Message & vbNewLine & vbNewLine & strSQL
+                msError = msError & vbNewLine & exTwo.ToString & " - " & exTwo.Message & vbNewLine & vbNewLine & strSQL
 
                 oDS = Nothing
                 da.Dispose()
@@ -387,6 +387,7 @@ Partial Public Class KHData
 
             SetKHError(KHErrorCodes.CommandFailure, "Failed to create command object")
 
+            cmd.Dispose()
             Try
                 cmd = New OleDbCommand(strSQL, conn)
             Catch exTwo As Exception

@@ -90,6 +90,11 @@ Public Class DatabaseTests
         Dim sExpected As String = Path.Combine(Environment.GetEnvironmentVariable("XDG_CONFIG_HOME"), "Evlavel", "Errors", "LOGHandlerAB.txt")
         Assert.True(File.Exists(sExpected), sLog)
         Assert.Contains("second", File.ReadAllText(sExpected))
+
+        ' With no server to reach, the error goes to the file too.
+        Directory.Delete(TestHome.ServerFolder, True)
+        Dim sNoServer As String = Path.Combine(Environment.GetEnvironmentVariable("XDG_CONFIG_HOME"), "Evlavel", "Errors", "LOGHandler.txt")
+        Assert.Equal(sNoServer, New KHData().LogError(oError, "Filing").Replace("\", "/"))
     End Sub
 
     <Fact>
