@@ -1009,11 +1009,11 @@ Partial Public Class DocFolderControl
     Try
       RaiseEvent SaveDocFolderTree(oXML.OuterXml, ds)
     Catch ex As Exception
-
+      Throw
     End Try
-    ' Exceptions from the save handler are swallowed above. If the returned table has an id
-    ' column, its first row becomes FolderID. The tree is not reloaded here, so new folders keep
-    ' their temporary ids and IsNew until ReloadTreeview runs.
+    ' An exception from the save handler reaches the caller of SaveChanges. If the returned table
+    ' has an id column, its first row becomes FolderID. The tree is not reloaded here, so new
+    ' folders keep their temporary ids and IsNew until ReloadTreeview runs.
     If ds IsNot Nothing Then
       If ds.Tables IsNot Nothing AndAlso ds.Tables.Count > 0 AndAlso ds.Tables(0).Columns IsNot Nothing AndAlso _
             ds.Tables(0).Columns.Contains("id") = True Then
@@ -1705,16 +1705,25 @@ OK:
     End If
 
     Dim oImgBuX As Byte() = Nothing
-    oImgBuX = File.ReadAllBytes(sFile)
-    Dim oMS As New MemoryStream(oImgBuX)
+    Dim oMS As MemoryStream = Nothing
     Dim oThisImg As New BitmapImage
-    oThisImg.BeginInit()
-    oThisImg.StreamSource = oMS
-    oThisImg.CacheOption = BitmapCacheOption.OnLoad
-    oThisImg.EndInit()
-    oMS.Close()
-    oMS.Dispose()
-    oMS = Nothing
+    Try
+      oImgBuX = File.ReadAllBytes(sFile)
+      oMS = New MemoryStream(oImgBuX)
+      oThisImg.BeginInit()
+      oThisImg.StreamSource = oMS
+      oThisImg.CacheOption = BitmapCacheOption.OnLoad
+      oThisImg.EndInit()
+      oMS.Close()
+      oMS.Dispose()
+      oMS = Nothing
+    Catch ex As Exception
+      ' A file that is missing or is not an image leaves the folder's icon as it was.
+      If oMS IsNot Nothing Then
+        oMS.Dispose()
+      End If
+      Exit Sub
+    End Try
     Dim iNewID As Integer = 0
     ' The host stores the bytes and returns the new id. The decoded image is cached under that id
     ' so LoadIconID finds it without calling GetFolderIcon.
@@ -1743,7 +1752,7 @@ OK:
     Try
       DropDocuments(oDFDC.oDFOver, oDFDC.oDocs, DocFolderDropOption.Move)
     Catch ex As Exception
-
+      SetTimedError(ex.Message)
     End Try
     tvDrop.Tag = Nothing
     tvDrop.IsOpen = False
@@ -1758,7 +1767,7 @@ OK:
     Try
       DropDocuments(oDFDC.oDFOver, oDFDC.oDocs, DocFolderDropOption.Copy)
     Catch ex As Exception
-
+      SetTimedError(ex.Message)
     End Try
     tvDrop.Tag = Nothing
     tvDrop.IsOpen = False
@@ -1773,7 +1782,7 @@ OK:
     Try
       DropDocuments(oDFDC.oDFOver, oDFDC.oDocs, DocFolderDropOption.Link)
     Catch ex As Exception
-
+      SetTimedError(ex.Message)
     End Try
     tvDrop.Tag = Nothing
     tvDrop.IsOpen = False
