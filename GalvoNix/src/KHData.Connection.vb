@@ -50,7 +50,7 @@ Partial Public Class KHData
         If msEvlavelSAMIni = "" Then
 
             msEvlavelServer = ""
-            msGalvoNixbase = ""
+            msDatabase = ""
             msEvlavelPort = ""
             msDocumentNamingMethod = ""
             msIsolationLevel = "READ UNCOMMITTED"
@@ -146,21 +146,21 @@ Partial Public Class KHData
 
             SetKHError(KHErrorCodes.NoConnectionInfo, "Trying to read Database")
             Try
-                msGalvoNixbase = Space$(256)
+                msDatabase = Space$(256)
                 Dim lnSize As Integer = 256
                 Dim ret As Integer
                 Dim sSectionName As String = "database"
                 Dim sKey As String = "database"
                 Dim sDefault As String = ""
-                ret = GetPrivateProfileString(sSectionName, sKey, sDefault, msGalvoNixbase, lnSize, msEvlavelSAMIni)
-                msGalvoNixbase = Left$(msGalvoNixbase, ret)
+                ret = GetPrivateProfileString(sSectionName, sKey, sDefault, msDatabase, lnSize, msEvlavelSAMIni)
+                msDatabase = Left$(msDatabase, ret)
 
             Catch ex As Exception
                 msError &= vbCrLf & ex.ToString & " - " & ex.Message
-                msGalvoNixbase = ""
+                msDatabase = ""
                 Exit Sub
             End Try
-            If msGalvoNixbase = "" Then
+            If msDatabase = "" Then
                 msError &= "Read was not successful. No error returned."
                 Exit Sub
             End If
@@ -200,7 +200,7 @@ Partial Public Class KHData
             End Try
 
             If String.IsNullOrEmpty(msEvlavelServer) Then msEvlavelServer = ""
-            If String.IsNullOrEmpty(msGalvoNixbase) Then msGalvoNixbase = ""
+            If String.IsNullOrEmpty(msDatabase) Then msDatabase = ""
             If String.IsNullOrEmpty(msEvlavelPort) Then msEvlavelPort = ""
             If String.IsNullOrEmpty(msDocumentNamingMethod) Then msDocumentNamingMethod = ""
 
@@ -279,20 +279,20 @@ Partial Public Class KHData
         If Not String.IsNullOrEmpty(msConnectionString) Then Return True
 
 
-        Dim msRegistry As Microsoft.Win32.RegistryKey = Nothing
+        Dim oRegistryKey As Microsoft.Win32.RegistryKey = Nothing
         Try
-            msRegistry = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("SQLNCLI12", Microsoft.Win32.RegistryKeyPermissionCheck.ReadSubTree)
+            oRegistryKey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("SQLNCLI12", Microsoft.Win32.RegistryKeyPermissionCheck.ReadSubTree)
         Catch ex As Exception
-            msRegistry = Nothing
+            oRegistryKey = Nothing
         End Try
-        If Not msRegistry Is Nothing Then
-            msRegistry.Close()
+        If Not oRegistryKey Is Nothing Then
+            oRegistryKey.Close()
             ClearKHError()
             msConnectionString = "Provider=SQLNCLI12;Server=" & msEvlavelServer
             If Not String.IsNullOrEmpty(msEvlavelPort) Then
                 msConnectionString = msConnectionString & "," & msEvlavelPort
             End If
-            msConnectionString = msConnectionString & ";Database=" & msGalvoNixbase & ";"
+            msConnectionString = msConnectionString & ";Database=" & msDatabase & ";"
             If mbWindowsLogon Then
                 msConnectionString = msConnectionString & "Trusted_Connection=Yes;"
             Else
@@ -302,18 +302,18 @@ Partial Public Class KHData
             Return True
         Else
             Try
-                msRegistry = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("SQLNCLI11", Microsoft.Win32.RegistryKeyPermissionCheck.ReadSubTree)
+                oRegistryKey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("SQLNCLI11", Microsoft.Win32.RegistryKeyPermissionCheck.ReadSubTree)
             Catch ex As Exception
-                msRegistry = Nothing
+                oRegistryKey = Nothing
             End Try
-            If Not msRegistry Is Nothing Then
-                msRegistry.Close()
+            If Not oRegistryKey Is Nothing Then
+                oRegistryKey.Close()
                 ClearKHError()
                 msConnectionString = "Provider=SQLNCLI11;Server=" & msEvlavelServer
                 If Not String.IsNullOrEmpty(msEvlavelPort) Then
                     msConnectionString = msConnectionString & "," & msEvlavelPort
                 End If
-                msConnectionString = msConnectionString & ";Database=" & msGalvoNixbase & ";"
+                msConnectionString = msConnectionString & ";Database=" & msDatabase & ";"
                 If mbWindowsLogon Then
                     msConnectionString = msConnectionString & "Trusted_Connection=Yes;"
                 Else
@@ -324,18 +324,18 @@ Partial Public Class KHData
             Else
 
                 Try
-                    msRegistry = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("SQLNCLI10", Microsoft.Win32.RegistryKeyPermissionCheck.ReadSubTree)
+                    oRegistryKey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("SQLNCLI10", Microsoft.Win32.RegistryKeyPermissionCheck.ReadSubTree)
                 Catch ex As Exception
-                    msRegistry = Nothing
+                    oRegistryKey = Nothing
                 End Try
-                If Not msRegistry Is Nothing Then
-                    msRegistry.Close()
+                If Not oRegistryKey Is Nothing Then
+                    oRegistryKey.Close()
                     ClearKHError()
                     msConnectionString = "Provider=SQLNCLI10;Server=" & msEvlavelServer
                     If Not String.IsNullOrEmpty(msEvlavelPort) Then
                         msConnectionString = msConnectionString & "," & msEvlavelPort
                     End If
-                    msConnectionString = msConnectionString & ";Database=" & msGalvoNixbase & ";"
+                    msConnectionString = msConnectionString & ";Database=" & msDatabase & ";"
                     If mbWindowsLogon Then
                         msConnectionString = msConnectionString & "Trusted_Connection=Yes;"
                     Else
@@ -345,18 +345,18 @@ Partial Public Class KHData
                     Return True
                 Else
                     Try
-                        msRegistry = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("SQLNCLI9", Microsoft.Win32.RegistryKeyPermissionCheck.ReadSubTree)
+                        oRegistryKey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("SQLNCLI9", Microsoft.Win32.RegistryKeyPermissionCheck.ReadSubTree)
                     Catch ex As Exception
-                        msRegistry = Nothing
+                        oRegistryKey = Nothing
                     End Try
-                    If Not msRegistry Is Nothing Then
-                        msRegistry.Close()
+                    If Not oRegistryKey Is Nothing Then
+                        oRegistryKey.Close()
                         ClearKHError()
                         msConnectionString = "Provider=SQLNCLI;Server=" & msEvlavelServer
                         If Not String.IsNullOrEmpty(msEvlavelPort) Then
                             msConnectionString = msConnectionString & "," & msEvlavelPort
                         End If
-                        msConnectionString = msConnectionString & ";Database=" & msGalvoNixbase & ";"
+                        msConnectionString = msConnectionString & ";Database=" & msDatabase & ";"
                         If mbWindowsLogon Then
                             msConnectionString = msConnectionString & "Trusted_Connection=Yes;"
                         Else
@@ -367,18 +367,18 @@ Partial Public Class KHData
                     Else
 
                         Try
-                            msRegistry = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("SQLNCLI", Microsoft.Win32.RegistryKeyPermissionCheck.ReadSubTree)
+                            oRegistryKey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("SQLNCLI", Microsoft.Win32.RegistryKeyPermissionCheck.ReadSubTree)
                         Catch ex As Exception
-                            msRegistry = Nothing
+                            oRegistryKey = Nothing
                         End Try
-                        If Not msRegistry Is Nothing Then
-                            msRegistry.Close()
+                        If Not oRegistryKey Is Nothing Then
+                            oRegistryKey.Close()
                             ClearKHError()
                             msConnectionString = "Provider=SQLNCLI;Server=" & msEvlavelServer
                             If Not String.IsNullOrEmpty(msEvlavelPort) Then
                                 msConnectionString = msConnectionString & "," & msEvlavelPort
                             End If
-                            msConnectionString = msConnectionString & ";Database=" & msGalvoNixbase & ";"
+                            msConnectionString = msConnectionString & ";Database=" & msDatabase & ";"
                             If mbWindowsLogon Then
                                 msConnectionString = msConnectionString & "Trusted_Connection=Yes;"
                             Else
@@ -388,18 +388,18 @@ Partial Public Class KHData
                             Return True
                         Else
                             Try
-                                msRegistry = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("SQLOLEDB", Microsoft.Win32.RegistryKeyPermissionCheck.ReadSubTree)
+                                oRegistryKey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("SQLOLEDB", Microsoft.Win32.RegistryKeyPermissionCheck.ReadSubTree)
                             Catch ex As Exception
-                                msRegistry = Nothing
+                                oRegistryKey = Nothing
                             End Try
-                            If Not msRegistry Is Nothing Then
-                                msRegistry.Close()
+                            If Not oRegistryKey Is Nothing Then
+                                oRegistryKey.Close()
                                 ClearKHError()
                                 msConnectionString = "Provider=SQLOLEDB;Data Source=" & msEvlavelServer
                                 If Not String.IsNullOrEmpty(msEvlavelPort) Then
                                     msConnectionString = msConnectionString & "," & msEvlavelPort
                                 End If
-                                msConnectionString = msConnectionString & ";Initial Catalog=" & msGalvoNixbase & ";"
+                                msConnectionString = msConnectionString & ";Initial Catalog=" & msDatabase & ";"
                                 If mbWindowsLogon Then
                                     msConnectionString = msConnectionString & "Trusted_Connection=Yes;"
                                 Else
@@ -457,7 +457,7 @@ Partial Public Class KHData
         Dim oConn As OleDb.OleDbConnection = Nothing
         Dim bContinue As Boolean = False
         Try
-            SetKHError(KHErrorCodes.ConnectionFailure, "Connection failed: " & msProvider & " " & msEvlavelServer & " " & msGalvoNixbase)
+            SetKHError(KHErrorCodes.ConnectionFailure, "Connection failed: " & msProvider & " " & msEvlavelServer & " " & msDatabase)
             oConn = New OleDb.OleDbConnection
             oConn.ConnectionString = msConnectionString
             oConn.Open()

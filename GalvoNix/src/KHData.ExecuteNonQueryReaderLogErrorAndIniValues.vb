@@ -543,8 +543,7 @@ Partial Public Class KHData
         ' VB array bounds are inclusive, so this array holds five parameters, indexes 0 to 4.
         Dim parameters(4) As OleDbParameter
         Dim sLogFileLocation As String
-        Dim sCodingRunLogLocation As String
-        Dim rse As Exception
+        Dim sHandlerLogFileLocation As String
 
         Try
             ' @CurrentLogOn is never null; it is an empty string when no handler code is set.
@@ -622,7 +621,6 @@ Partial Public Class KHData
                 sLogFileLocation += "\"
 
             Catch ee As Exception
-                rse = ee
 
                 sLogFileLocation = ""
 
@@ -674,19 +672,19 @@ Partial Public Class KHData
 
             ' Each handler code has its own file. For example, code "AB" gives LOGHandlerAB.txt,
             ' and an empty code gives LOGHandler.txt.
-            sCodingRunLogLocation = sLogFileLocation + "LOGHandler" + CurrentHandlerCode + ".txt"
+            sHandlerLogFileLocation = sLogFileLocation + "LOGHandler" + CurrentHandlerCode + ".txt"
 
 
             Try
 
-                If File.Exists(sCodingRunLogLocation) = False Then
+                If File.Exists(sHandlerLogFileLocation) = False Then
 
-                    File.Create(sCodingRunLogLocation).Close()
+                    File.Create(sHandlerLogFileLocation).Close()
 
                 End If
 
                 ' The True argument opens the file in append mode, so earlier entries are kept.
-                Using w As IO.StreamWriter = New IO.StreamWriter(sCodingRunLogLocation, True)
+                Using w As IO.StreamWriter = New IO.StreamWriter(sHandlerLogFileLocation, True)
 
                     w.WriteLine("")
                     w.WriteLine("")
@@ -727,7 +725,7 @@ Partial Public Class KHData
 
             End Try
 
-            Return sCodingRunLogLocation
+            Return sHandlerLogFileLocation
 
         End Try
 

@@ -384,7 +384,6 @@ Partial Public Class KHData : Implements IDisposable
 		' other than INSERT, UPDATE and DELETE, so -1 alone does not show that nothing ran.
 		Dim nRowsAffected As Integer
 		Dim oCommand As OleDbCommand
-		Dim ceaError As Exception
 
 		' // first, make sure we have a valid connection to the database
 		Dim oConn As OleDbConnection = EvlavelConnection()
@@ -636,7 +635,6 @@ Partial Public Class KHData : Implements IDisposable
 		' reports no row count. The procedure is called without parameters.
 		Dim nRowsAffected As Integer
 		Dim oCommand As OleDbCommand
-		Dim ceaError As Exception
 
 		' // first, make sure we have a valid connection to the database
 		Dim oConn As OleDbConnection = EvlavelConnection()

@@ -11,7 +11,7 @@ Partial Public Class KHData
     Private msExePath As String
     Private msEvlavelSAMIni As String
     Private msEvlavelServer As String
-    Private msGalvoNixbase As String
+    Private msDatabase As String
     Private msEvlavelPort As String
     Private msDocumentNamingMethod As String
     Private msApplicationName As String
@@ -155,13 +155,13 @@ Partial Public Class KHData
             Return msEvlavelServer
         End If
     End Function
-    Public Function GalvoNixbase() As String
+    Public Function Database() As String
         Call ClearKHError()
 
-        If String.IsNullOrEmpty(msGalvoNixbase) Then
+        If String.IsNullOrEmpty(msDatabase) Then
             Return ""
         Else
-            Return msGalvoNixbase
+            Return msDatabase
         End If
     End Function
     Public Function EvlavelPort() As String
@@ -211,7 +211,7 @@ Partial Public Class KHData
             sAppName = "console"
             sKeyName = "CurrentLogon"
             sDefault = ""
-            nCharacters = GetPrivateProfileString(sAppName, sKeyName, sDefault, sData, CInt(lSize), msEvlavelConsole)
+            nCharacters = GetPrivateProfileString(sAppName, sKeyName, sDefault, sData, lSize, msEvlavelConsole)
 
             sData = Left(sData, nCharacters)
 
@@ -297,7 +297,7 @@ Partial Public Class KHData
                     sAppName = "console"
                     sKeyName = "ExePath"
                     sDefault = ""
-                    lCount = GetPrivateProfileString(sAppName, sKeyName, sDefault, sFolderPath, CInt(nSize), msEvlavelConsole)
+                    lCount = GetPrivateProfileString(sAppName, sKeyName, sDefault, sFolderPath, nSize, msEvlavelConsole)
                     sFolderPath = Left(sFolderPath, lCount)
                     If String.IsNullOrEmpty(sFolderPath) Then
                         sFolderPath = ""

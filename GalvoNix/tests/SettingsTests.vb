@@ -16,7 +16,7 @@ Public Class SettingsTests
         Assert.True(File.Exists(oData.EvlavelConsole()))
         Assert.Equal(sShare, oData.EvlavelExePath())
         Assert.Equal(TestHome.ServerFolder, oData.EvlavelServer())
-        Assert.Equal("practice", oData.GalvoNixbase())
+        Assert.Equal("practice", oData.Database())
         Assert.Equal("1433", oData.EvlavelPort())
         Assert.Equal("T", oData.DocumentNamingMethod())
         Assert.Equal("jsmith", oData.CurrentLogon())
