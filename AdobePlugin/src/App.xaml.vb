@@ -12,7 +12,7 @@ Class Application
 
     Private Shared mnHasFramework As Integer = -1
 
-    Private Text1 As String
+    Private msDocumentTitle As String
 
     Friend ReadOnly Property Info As Microsoft.VisualBasic.ApplicationServices.AssemblyInfo
         <DebuggerHidden()>
@@ -32,7 +32,7 @@ Class Application
                     Dim sFileName As String
                     Dim filepath As String
 
-                    Dim sArgument As String = e.Args(0).ToString
+                    Dim sArgument As String = e.Args(0)
                     sArgument = sArgument.Replace("|", " ")
                     ' Worked example of the path-only form, where "|" stands for a space:
                     ' "/C/Docs/My|File.pdf" becomes "C/Docs/My File.pdf" after the first character
@@ -43,8 +43,8 @@ Class Application
 
                     filepath = sPart1.Substring(0, sPart1.LastIndexOf("/") + 1)
                     sFileName = sPart1.Replace(filepath, "")
-                    Text1 = sFileName.Replace(".pdf", "")
-                    Text1 = Text1.Replace(".PDF", "")
+                    msDocumentTitle = sFileName.Replace(".pdf", "")
+                    msDocumentTitle = msDocumentTitle.Replace(".PDF", "")
                     SaveDocumentToCase(sPart1, sFileName)
 
                 ElseIf e.Args(0).Contains("keyhouse:OpenForm?id=%25|Next") Then
@@ -52,7 +52,7 @@ Class Application
 
                 Else
 
-                    Dim sArgument As String = e.Args(0).ToString
+                    Dim sArgument As String = e.Args(0)
                     sArgument = sArgument.Replace("%20", " ")
                     sArgument = sArgument.Replace("keyhouse:OpenForm?id=", "")
 
@@ -72,13 +72,13 @@ Class Application
 
                     Dim filepath As String = sPart1.Substring(0, sPart1.LastIndexOf("/") + 1)
                     Dim sFileName As String = sPart1.Replace(filepath, "")
-                    IsApplicationGetActive(sFileName, sPart2.Replace("%20", " "))
+                    ActivateReaderWindow(sFileName, sPart2.Replace("%20", " "))
                     SaveDocumentToCase(sPart1, sFileName)
                 End If
 
 
             Catch Ex As Exception
-                MessageBox.Show(Ex.Message.ToString)
+                MessageBox.Show(Ex.Message)
             End Try
         Else
             ' With no argument there is no PDF path to save.
@@ -96,11 +96,11 @@ Class Application
     ''' AppActivate throws out of this function, and the caller's Catch shows the message, so the
     ''' save is skipped.
     ''' </summary>
-    Public Function IsApplicationGetActive(File_Name As String, TitleName As String) As Object
+    Public Function ActivateReaderWindow(File_Name As String, TitleName As String) As Object
 
         Dim sNewFileName As String = String.Empty
         Dim txtname As String = TitleName.Replace("%20", " ")
-        Text1 = txtname
+        msDocumentTitle = txtname
         Try
             AppActivate(String.Format(txtname & " - Adobe Reader"))
 
@@ -128,14 +128,14 @@ Class Application
             End Try
             ' When the title did not match, the file name without its extension is used as the
             ' document title.
-            Text1 = File_Name.Replace(".pdf", "")
-            Text1 = Text1.Replace(".PDF", "")
+            msDocumentTitle = File_Name.Replace(".pdf", "")
+            msDocumentTitle = msDocumentTitle.Replace(".PDF", "")
 
         Finally
-            If Text1 = "" Then
+            If msDocumentTitle = "" Then
 
-                Text1 = File_Name.Replace(".pdf", "")
-                Text1 = Text1.Replace(".PDF", "")
+                msDocumentTitle = File_Name.Replace(".pdf", "")
+                msDocumentTitle = msDocumentTitle.Replace(".PDF", "")
 
             End If
         End Try
@@ -316,14 +316,14 @@ Class Application
             sMatter = ""
             Dim sTempVariable As String = ""
             sActionCode = ""
-            Dim volx As New KHWPFMatSearch.MatSearch
-            volx.oConn = oKHData
+            Dim oMatSearch As New KHWPFMatSearch.MatSearch
+            oMatSearch.oConn = oKHData
 
             Dim oEntry As KHWPFMatSearch.MatterListEntry = Nothing
-            Dim xxxElementData As System.Xml.XmlDocument = Nothing
+            Dim oElementData As System.Xml.XmlDocument = Nothing
 
-            volx.SelectMatterForSaveToCase(Me, sFullName, sTeam, NewCase, sFileName, sDocCls, sActionCode, sTempVariable, oEntry, xxxElementData)
-            volx = Nothing
+            oMatSearch.SelectMatterForSaveToCase(Me, sFullName, sTeam, NewCase, sFileName, sDocCls, sActionCode, sTempVariable, oEntry, oElementData)
+            oMatSearch = Nothing
             ' If NewCase is still True after the picker returns, it counts as a cancel. The method
             ' returns 0 without writing anything.
             If NewCase Then

@@ -62,7 +62,7 @@ Class RegCode
     'Get the registry key
     'Return Nothing if error
     Friend Shared Function GetAppRegistryKey() As RegistryKey
-        Dim oAppKey, oRootKey, oReturnKey, oKHWSKey As RegistryKey
+        Dim oRootKey, oSoftwareKey, oKHWSKey As RegistryKey
 
         Dim sAppName As String = ""
         Try
@@ -77,34 +77,34 @@ Class RegCode
 
         If String.IsNullOrEmpty(sAppName) Then sAppName = "Unknown"
         'Open or create the SOFTWARE key
-        oReturnKey = Nothing
+        oSoftwareKey = Nothing
         Try
             ' Each level is opened first and created only when missing or unopenable. Any create
             ' failure returns Nothing.
-            oReturnKey = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oSoftwareKey = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
-        If oReturnKey Is Nothing Then
+        If oSoftwareKey Is Nothing Then
             Try
-                oReturnKey = Registry.CurrentUser.CreateSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oSoftwareKey = Registry.CurrentUser.CreateSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
                 Return Nothing
             End Try
         End If
 
-        If oReturnKey Is Nothing Then
+        If oSoftwareKey Is Nothing Then
             Return Nothing
         End If
 
         'Open or create the EVLAVEL KEY
         oKHWSKey = Nothing
         Try
-            oKHWSKey = oReturnKey.OpenSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oKHWSKey = oSoftwareKey.OpenSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
         If oKHWSKey Is Nothing Then
             Try
-                oKHWSKey = oReturnKey.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oKHWSKey = oSoftwareKey.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
                 Return Nothing
             End Try
@@ -132,49 +132,47 @@ Class RegCode
         End If
 
         oKHWSKey.Close()
-        oReturnKey.Close()
+        oSoftwareKey.Close()
         ' The key is open for writing at HKCU\Software\Evlavel\<assembly name>, and the caller
         ' closes it.
-        oAppKey = oRootKey
-        Return oAppKey
+        Return oRootKey
 
     End Function
 
     'Get the registry key
     'Return Nothing if error
     Friend Shared Function GetDesignRegistryKey() As RegistryKey
-        Dim oAppKey, oRootKey, oReturnKey, oKHWSKey As RegistryKey
+        Dim oRootKey, oSoftwareKey, oKHWSKey As RegistryKey
 
-        Dim sAppName As String = ""
         ' A fixed name gives HKCU\Software\Evlavel\KHDesign whichever assembly calls this.
-        sAppName = "KHDesign"
+        Dim sAppName As String = "KHDesign"
         'Open or create the SOFTWARE key
-        oReturnKey = Nothing
+        oSoftwareKey = Nothing
         Try
-            oReturnKey = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oSoftwareKey = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
-        If oReturnKey Is Nothing Then
+        If oSoftwareKey Is Nothing Then
             Try
-                oReturnKey = Registry.CurrentUser.CreateSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oSoftwareKey = Registry.CurrentUser.CreateSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
                 Return Nothing
             End Try
         End If
 
-        If oReturnKey Is Nothing Then
+        If oSoftwareKey Is Nothing Then
             Return Nothing
         End If
 
         'Open or create the EVLAVEL KEY
         oKHWSKey = Nothing
         Try
-            oKHWSKey = oReturnKey.OpenSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oKHWSKey = oSoftwareKey.OpenSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
         If oKHWSKey Is Nothing Then
             Try
-                oKHWSKey = oReturnKey.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oKHWSKey = oSoftwareKey.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
                 Return Nothing
             End Try
@@ -202,9 +200,8 @@ Class RegCode
         End If
 
         oKHWSKey.Close()
-        oReturnKey.Close()
-        oAppKey = oRootKey
-        Return oAppKey
+        oSoftwareKey.Close()
+        Return oRootKey
 
     End Function
 
@@ -267,37 +264,37 @@ Class RegCode
     'Get the registry key
     'Return Nothing if error
     Friend Shared Function GetEvlavelSkinRegistryKey() As RegistryKey
-        Dim oAppKey, oRootKey, oReturnKey, oKHWSKey As RegistryKey
+        Dim oRootKey, oSoftwareKey, oKHWSKey As RegistryKey
 
         ' Skin settings live at HKCU\Software\Evlavel\Skin.
         Dim sAppName As String = "Skin"
         'Open or create the SOFTWARE key
-        oReturnKey = Nothing
+        oSoftwareKey = Nothing
         Try
-            oReturnKey = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oSoftwareKey = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
-        If oReturnKey Is Nothing Then
+        If oSoftwareKey Is Nothing Then
             Try
-                oReturnKey = Registry.CurrentUser.CreateSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oSoftwareKey = Registry.CurrentUser.CreateSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
                 Return Nothing
             End Try
         End If
 
-        If oReturnKey Is Nothing Then
+        If oSoftwareKey Is Nothing Then
             Return Nothing
         End If
 
         'Open or create the EVLAVEL KEY
         oKHWSKey = Nothing
         Try
-            oKHWSKey = oReturnKey.OpenSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oKHWSKey = oSoftwareKey.OpenSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
         If oKHWSKey Is Nothing Then
             Try
-                oKHWSKey = oReturnKey.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oKHWSKey = oSoftwareKey.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
                 Return Nothing
             End Try
@@ -325,9 +322,8 @@ Class RegCode
         End If
 
         oKHWSKey.Close()
-        oReturnKey.Close()
-        oAppKey = oRootKey
-        Return oAppKey
+        oSoftwareKey.Close()
+        Return oRootKey
 
     End Function
 
