@@ -272,8 +272,8 @@ Partial Public Class DocFolderControl
   ''' </summary>
   Private Function LoadIconID(ByVal iIconId As Integer) As Integer
 
-    Dim oImgBuX As Byte() = Nothing
-    Dim oFTU As BitmapImage
+    Dim oImageBytes As Byte() = Nothing
+    Dim oFolderImage As BitmapImage
     Dim oMS As MemoryStream = Nothing
     If moFolderIcons Is Nothing Then
       moFolderIcons = New Dictionary(Of Integer, BitmapImage)
@@ -282,46 +282,46 @@ Partial Public Class DocFolderControl
       If iIconId < 100 Then
         Select Case iIconId
           Case 1
-            oFTU = ResCode.GetPNGBitmapImage("FolderIconYellow")
+            oFolderImage = ResCode.GetPNGBitmapImage("FolderIconYellow")
           Case 2
-            oFTU = ResCode.GetPNGBitmapImage("FolderIconBlue")
+            oFolderImage = ResCode.GetPNGBitmapImage("FolderIconBlue")
           Case 3
-            oFTU = ResCode.GetPNGBitmapImage("FolderIconCyan")
+            oFolderImage = ResCode.GetPNGBitmapImage("FolderIconCyan")
           Case 4
-            oFTU = ResCode.GetPNGBitmapImage("FolderIconGreen")
+            oFolderImage = ResCode.GetPNGBitmapImage("FolderIconGreen")
           Case 5
-            oFTU = ResCode.GetPNGBitmapImage("FolderIconLime")
+            oFolderImage = ResCode.GetPNGBitmapImage("FolderIconLime")
           Case 6
-            oFTU = ResCode.GetPNGBitmapImage("FolderIconOrange")
+            oFolderImage = ResCode.GetPNGBitmapImage("FolderIconOrange")
           Case 7
-            oFTU = ResCode.GetPNGBitmapImage("FolderIconPink")
+            oFolderImage = ResCode.GetPNGBitmapImage("FolderIconPink")
           Case 8
-            oFTU = ResCode.GetPNGBitmapImage("FolderIconPurple")
+            oFolderImage = ResCode.GetPNGBitmapImage("FolderIconPurple")
           Case 9
-            oFTU = ResCode.GetPNGBitmapImage("FolderIconRed")
+            oFolderImage = ResCode.GetPNGBitmapImage("FolderIconRed")
           Case Else
-            oFTU = ResCode.GetPNGBitmapImage("FolderIconYellow")
+            oFolderImage = ResCode.GetPNGBitmapImage("FolderIconYellow")
         End Select
-        moFolderIcons.Add(iIconId, oFTU)
+        moFolderIcons.Add(iIconId, oFolderImage)
         Return iIconId
       End If
-      RaiseEvent GetFolderIcon(iIconId, oImgBuX)
-      If oImgBuX Is Nothing Then
+      RaiseEvent GetFolderIcon(iIconId, oImageBytes)
+      If oImageBytes Is Nothing Then
         Return 1
       End If
       Try
-        oMS = New MemoryStream(oImgBuX)
-        oFTU = New BitmapImage
-        oFTU.BeginInit()
+        oMS = New MemoryStream(oImageBytes)
+        oFolderImage = New BitmapImage
+        oFolderImage.BeginInit()
         ' OnLoad makes EndInit read the whole stream, which is why the stream can be closed
         ' straight after.
-        oFTU.CacheOption = BitmapCacheOption.OnLoad
-        oFTU.StreamSource = oMS
-        oFTU.EndInit()
+        oFolderImage.CacheOption = BitmapCacheOption.OnLoad
+        oFolderImage.StreamSource = oMS
+        oFolderImage.EndInit()
         oMS.Close()
         oMS.Dispose()
         oMS = Nothing
-        moFolderIcons.Add(iIconId, oFTU)
+        moFolderIcons.Add(iIconId, oFolderImage)
       Catch ex As Exception
         If oMS IsNot Nothing Then
           Try
@@ -1704,12 +1704,12 @@ OK:
       Exit Sub
     End If
 
-    Dim oImgBuX As Byte() = Nothing
+    Dim oImageBytes As Byte() = Nothing
     Dim oMS As MemoryStream = Nothing
     Dim oThisImg As New BitmapImage
     Try
-      oImgBuX = File.ReadAllBytes(sFile)
-      oMS = New MemoryStream(oImgBuX)
+      oImageBytes = File.ReadAllBytes(sFile)
+      oMS = New MemoryStream(oImageBytes)
       oThisImg.BeginInit()
       oThisImg.StreamSource = oMS
       oThisImg.CacheOption = BitmapCacheOption.OnLoad
@@ -1727,7 +1727,7 @@ OK:
     Dim iNewID As Integer = 0
     ' The host stores the bytes and returns the new id. The decoded image is cached under that id
     ' so LoadIconID finds it without calling GetFolderIcon.
-    RaiseEvent StoreFolderIcon(oImgBuX, iNewID)
+    RaiseEvent StoreFolderIcon(oImageBytes, iNewID)
     If moFolderIcons Is Nothing Then
       moFolderIcons = New Dictionary(Of Integer, BitmapImage)
     End If
