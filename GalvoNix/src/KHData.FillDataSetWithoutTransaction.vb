@@ -19,14 +19,14 @@ Partial Public Class KHData
             Return Nothing
         End If
 
-        Dim updateCommand As OleDb.OleDbCommand = Nothing
+        Dim selectCommand As OleDb.OleDbCommand = Nothing
         Try
-            updateCommand = New OleDb.OleDbCommand(procedureName, oleConnection)
-            updateCommand.CommandType = CommandType.StoredProcedure
-            updateCommand.CommandTimeout = mnCommandTimeout
+            selectCommand = New OleDb.OleDbCommand(procedureName, oleConnection)
+            selectCommand.CommandType = CommandType.StoredProcedure
+            selectCommand.CommandTimeout = mnCommandTimeout
         Catch ex As Exception
             Try
-                updateCommand.Dispose()
+                selectCommand.Dispose()
             Catch ex2 As Exception
                 Try
                     LogError(ex2, procedureName)
@@ -43,7 +43,7 @@ Partial Public Class KHData
         Dim dataAdapter As OleDb.OleDbDataAdapter = Nothing
         Try
             dataAdapter = New OleDb.OleDbDataAdapter()
-            dataAdapter.SelectCommand = updateCommand
+            dataAdapter.SelectCommand = selectCommand
         Catch ex As Exception
             Try
                 LogError(ex, procedureName)
@@ -52,7 +52,7 @@ Partial Public Class KHData
             End Try
             SetKHError(KHErrorCodes.CommandFailure, ex.ToString() & vbNewLine & ex.Message)
             Try
-                updateCommand.Dispose()
+                selectCommand.Dispose()
             Catch exs As Exception
 
             End Try
@@ -114,7 +114,7 @@ Partial Public Class KHData
                     fdsReturnValueDataSet = Nothing
 
                     Try
-                        updateCommand.Dispose()
+                        selectCommand.Dispose()
                     Catch ex2 As Exception
                     End Try
 
@@ -151,7 +151,7 @@ Partial Public Class KHData
                     End If
 
                     Try
-                        updateCommand.Dispose()
+                        selectCommand.Dispose()
                     Catch ex2 As Exception
 
                     End Try
@@ -192,14 +192,14 @@ Partial Public Class KHData
                 Return Nothing
             End If
 
-            updateCommand = Nothing
+            selectCommand = Nothing
             Try
-                updateCommand = New OleDb.OleDbCommand(procedureName, oleConnection)
-                updateCommand.CommandType = CommandType.StoredProcedure
-                updateCommand.CommandTimeout = mnCommandTimeout
+                selectCommand = New OleDb.OleDbCommand(procedureName, oleConnection)
+                selectCommand.CommandType = CommandType.StoredProcedure
+                selectCommand.CommandTimeout = mnCommandTimeout
             Catch ex As Exception
                 Try
-                    updateCommand.Dispose()
+                    selectCommand.Dispose()
                 Catch ex2 As Exception
                     Try
                         LogError(ex2, procedureName)
@@ -215,7 +215,7 @@ Partial Public Class KHData
             dataAdapter = Nothing
             Try
                 dataAdapter = New OleDb.OleDbDataAdapter()
-                dataAdapter.SelectCommand = updateCommand
+                dataAdapter.SelectCommand = selectCommand
             Catch ex As Exception
                 Try
                     LogError(ex, procedureName)
@@ -224,7 +224,7 @@ Partial Public Class KHData
                 End Try
                 SetKHError(KHErrorCodes.CommandFailure, ex.ToString() & vbNewLine & ex.Message)
                 Try
-                    updateCommand.Dispose()
+                    selectCommand.Dispose()
                 Catch exs As Exception
 
                 End Try
@@ -275,7 +275,7 @@ Partial Public Class KHData
                     fdsReturnValueDataSet = Nothing
 
                     Try
-                        updateCommand.Dispose()
+                        selectCommand.Dispose()
                     Catch ex2 As Exception
                     End Try
 
@@ -305,7 +305,7 @@ Partial Public Class KHData
                     End If
 
                     Try
-                        updateCommand.Dispose()
+                        selectCommand.Dispose()
                     Catch ex2 As Exception
 
                     End Try
